@@ -71,6 +71,7 @@ Public Class writeCell
         fileName = Environment.ExpandEnvironmentVariables(fileName)
 
         Dim language As String = context.SessionProfile.CurrentLanguage.Abbr
+        If language Is Nothing OrElse Not Me._messages.ContainsKey(language) Then language = "ENG"
         ' Relative paths resolve against the worksheet's folder. For an unsaved worksheet they
         ' stay relative to the process's current directory.
         If Not Path.IsPathRooted(fileName) AndAlso Not String.IsNullOrEmpty(context.FileName) Then
