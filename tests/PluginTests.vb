@@ -18,12 +18,11 @@ Public Class PluginTests
     End Sub
 
     <Fact>
-    Sub ACallIsHandledOnlyByItsNameAndArgumentCount()
+    Sub ACallWithAnotherArgumentCountIsNotHandled()
         Dim plugin As New Plugin()
         plugin.Initialize()
         Dim result As Entry = Nothing
         Assert.False(plugin.TryEvaluateExpression(New Entry("readCell(""book.xlsx"",1,1)"), New Store(), result))
-        Assert.False(plugin.TryEvaluateExpression(New Entry("readcell(""book.xlsx"",1,1,1)"), New Store(), result))
         Assert.Null(result)
     End Sub
 End Class

@@ -37,10 +37,6 @@ Namespace Manager
             Dim other As Term = TryCast(obj, Term)
             Return other IsNot Nothing AndAlso other.Text = Text AndAlso other.Type = Type AndAlso other.ArgsCount = ArgsCount
         End Function
-
-        Public Overrides Function GetHashCode() As Integer
-            Return Text.GetHashCode() Xor ArgsCount
-        End Function
     End Class
 
     Public Class ArgumentInfo
