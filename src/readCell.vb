@@ -42,7 +42,7 @@ Public Class readCell
      "Не найдено ячейки по указанным координатам."}}
     }
 
-#Region "IFunction Members"
+#Region "IComputable Members"
 
     Public Function GetTermInfo(lang As String) As TermInfo Implements IFunction.GetTermInfo
         Return GetTermInfo(Info, lang)
@@ -181,7 +181,7 @@ Public Class readCell
         Return True
     End Function
 
-#End Region 'IFunction Members
+#End Region 'IComputable Members
 
 
 End Class
