@@ -117,8 +117,8 @@ Public Class writeCell
 
             Dim rng As Excel.Range = wsh.Cells(iRow, iCol)
 
-            ' A failure while evaluating or writing the value is only logged. The workbook is
-            ' still saved and the result is still 1.
+            ' A failure while evaluating or writing the value is logged, and the call returns
+            ' without saving the workbook, so the result stays 0.
             Try
 
                 Dim tv As TNumber = Computation.NumericCalculation(value.Items(0), context)
@@ -135,6 +135,7 @@ Public Class writeCell
 
             Catch ex As Exception
                 Plugin.LogError(ex.Message)
+                Return True
             End Try
 
 
@@ -147,7 +148,7 @@ Public Class writeCell
             Plugin.LogError(ex.Message)
         Finally
             ' Same keep rule as in readCell, with keep as the sixth argument.
-            If value.Items.Length <> 6 OrElse Not value.Items(5).Text.ToUpper.Equals("KEEP") Then Plugin.ExcelApp?.Quit()
+            If value.Items.Length <> 6 OrElse Not value.Items(5).Text.ToUpper.Equals("KEEP") Then Plugin.ExcelApp?.Quit() : Plugin.ExcelApp = Nothing
         End Try
 
         Return True

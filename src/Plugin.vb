@@ -139,6 +139,7 @@ Public Class Plugin
         Try
             If ExcelApp IsNot Nothing Then
                 ExcelApp.Quit()
+                ExcelApp = Nothing
             End If
             If System.IO.File.Exists(Plugin.LogFile) Then
                 File.Delete(Plugin.LogFile)
@@ -154,7 +155,7 @@ Public Class Plugin
 
             ' Without a title attribute, the assembly file name without its extension is used
             ' instead.
-            If titleAttribute IsNot Nothing AndAlso titleAttribute.Title IsNot "" Then
+            If titleAttribute IsNot Nothing AndAlso titleAttribute.Title <> "" Then
                 Return titleAttribute.Title
             End If
 

@@ -170,7 +170,7 @@ Public Class readCell
             ' The shared spreadsheet application is quit unless a keep argument is given whose
             ' text equals KEEP in any letter case. With keep, the opened workbook stays open in
             ' that application for later calls.
-            If value.Items.Length <> 5 OrElse Not value.Items(4).Text.ToUpper.Equals("KEEP") Then Plugin.ExcelApp?.Quit()
+            If value.Items.Length <> 5 OrElse Not value.Items(4).Text.ToUpper.Equals("KEEP") Then Plugin.ExcelApp?.Quit() : Plugin.ExcelApp = Nothing
         End Try
 
         Return True

@@ -130,8 +130,8 @@ Public Class writeCell
             If y < 1 Or x < 1 Then Throw New Exception(Me._messages(language)(3))
 
             Dim rng As Microsoft.Office.Interop.Excel.Range = ws.Cells(y, x)
-            ' A failure while evaluating or writing the value is only logged. The workbook is
-            ' still saved and the result still becomes 1.
+            ' A failure while evaluating or writing the value is logged, and the call returns
+            ' without saving the workbook, so the result stays 0.
             Try
                 Dim obj As Numeric.TNumber = Computation.NumericCalculation(value.Items(0), context)
                 If TypeOf obj.obj Is TD Then
@@ -144,6 +144,7 @@ Public Class writeCell
                 End If
             Catch ex As Exception
                 Plugin.LogError(ex.Message)
+                Return True
             End Try
 
             wb.Save()
@@ -158,6 +159,7 @@ Public Class writeCell
             ' evaluated value. Without KEEP, the shared Excel instance is quit.
             If value.Items.Length <> 6 OrElse Not value.Items(5).Text().ToUpper().Equals("KEEP") Then
                 Plugin.ExcelApp?.Quit()
+                Plugin.ExcelApp = Nothing
             End If
         End Try
         ' Returns True for every call that gets past the file check; success is reported

@@ -13,8 +13,11 @@ Public Class PluginTests
         Assert.Contains("readCell(5) - (file,sheet,row,col,keep)", File.ReadAllText(Plugin.LogFile))
         Assert.Contains("4 function(s) loaded.", File.ReadAllText(Plugin.LogFile))
 
+        Dim book As String = NewBook()
+        Assert.Equal("2.25", Eval($"readCell(""{book}"",""Data"",1,1,keep)"))
         plugin.Dispose()
         Assert.False(File.Exists(Plugin.LogFile))
+        Assert.Equal("2.25", Eval($"readCell(""{book}"",""Data"",1,1)"))
     End Sub
 
     <Fact>

@@ -4,6 +4,9 @@ Public Class WriteCellTests
         Dim book As String = NewBook()
         Assert.Equal("1", Eval($"writeCell(3.5,""{book}"",""Data"",2,3)"))
         Assert.Equal(3.5, CellOf(book, 2, 3).GetNumber())
+        ' The application quit after the first call; the next one starts another.
+        Assert.Equal("1", Eval($"writeCell(4,""{book}"",""Data"",2,3)"))
+        Assert.Equal(4, CellOf(book, 2, 3).GetNumber())
     End Sub
 
     <Fact>
@@ -21,8 +24,11 @@ Public Class WriteCellTests
     End Sub
 
     <Fact>
-    Sub ABadPositionIsLoggedAndGives0()
-        Assert.Equal("0", Eval($"writeCell(5,""{NewBook()}"",""Data"",0,1)"))
+    Sub ABadPositionOrValueIsLoggedAndGives0()
+        Dim book As String = NewBook()
+        Assert.Equal("0", Eval($"writeCell(5,""{book}"",""Data"",0,1)"))
         Assert.Contains("No cell found by specified position.", Logged())
+        Assert.Equal("0", Eval($"writeCell(x,""{book}"",""Data"",1,1)"))
+        Assert.Contains("[ERROR]", Logged())
     End Sub
 End Class

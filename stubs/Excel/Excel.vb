@@ -3,10 +3,17 @@
 ' ClosedXML, so that real .xlsx files are read and written.
 
 ''' <summary>
-''' Keeps the workbooks it opened until Quit, and stays usable after Quit.
+''' Keeps the workbooks it opened until Quit. Like Excel, it serves no call after Quit.
 ''' </summary>
 Public Class Application
-    Public ReadOnly Property Workbooks As New Workbooks()
+    Private _workbooks As New Workbooks()
+
+    Public ReadOnly Property Workbooks As Workbooks
+        Get
+            If _workbooks Is Nothing Then Throw New InvalidOperationException("The application has quit.")
+            Return _workbooks
+        End Get
+    End Property
 
     ''' <summary>
     ''' Closes every open workbook without saving it.
@@ -15,7 +22,7 @@ Public Class Application
         For Each wb As Workbook In Workbooks.Open_.Values
             wb.Book.Dispose()
         Next
-        Workbooks.Open_.Clear()
+        _workbooks = Nothing
     End Sub
 End Class
 
