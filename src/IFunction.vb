@@ -9,6 +9,6 @@ Imports SMath.Math
 Public Interface IFunction
     ReadOnly Property Info As Term
     Function GetTermInfo(lang As String) As TermInfo
-    Function TryEvaluateExpression(value As Entry, ontext As Store, ByRef result As Entry) As Boolean
+    Function TryEvaluateExpression(value As Entry, context As Store, ByRef result As Entry) As Boolean
     Function NumericEvaluation(value As Term, args() As TNumber, ByRef result As TNumber) As Boolean
 End Interface
