@@ -10,8 +10,6 @@ Public Class Plugin
     Implements IPluginLowLevelEvaluationFast
     Implements SMath.Math.Numeric.IPluginMathNumericEvaluation
 
-    Friend Delegate Function Func(Of TArg0, TResult)(arg0 As TArg0) As TResult
-
     ''' <summary>
     ''' Built once, on the first GetTermsHandled call, and then reused, so the language used at
     ''' that first call sticks.
