@@ -42,7 +42,7 @@ Public Class readCell
      "Не найдено ячейки по указанным координатам."}}
     }
 
-#Region "IComputable Members"
+#Region "IFunction Members"
 
     Public Function GetTermInfo(lang As String) As TermInfo Implements IFunction.GetTermInfo
         Return GetTermInfo(Info, lang)
@@ -181,7 +181,7 @@ Public Class readCell
         Return True
     End Function
 
-#End Region 'IComputable Members
+#End Region 'IFunction Members
 
 
 End Class
