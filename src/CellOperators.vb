@@ -86,9 +86,9 @@ Public Class writeCell
 
             'get purposed worksheet
             Dim wsh As Excel.Worksheet = Nothing
-            Dim z As TDouble = DirectCast(Computation.NumericCalculation(value.Items(2), context).obj, TDouble)
-            If z.isText Then
-                Dim str As String = z.Text.Trim(""""c)
+            Dim sheet As TDouble = DirectCast(Computation.NumericCalculation(value.Items(2), context).obj, TDouble)
+            If sheet.isText Then
+                Dim str As String = sheet.Text.Trim(""""c)
                 str = TermsConverter.DecodeText(str)
                 Dim i As Int32
                 If Int32.TryParse(str, i) AndAlso i > 0 And i <= wb.Worksheets.Count Then
@@ -102,7 +102,7 @@ Public Class writeCell
                     Next
                 End If
             Else
-                Dim i As Int32 = CInt(z.ToDouble)
+                Dim i As Int32 = CInt(sheet.ToDouble)
                 If i > 0 And i <= wb.Worksheets.Count Then
                     wsh = wb.Worksheets(i)
                 End If

@@ -113,9 +113,9 @@ Public Class readCell
             'get purposed worksheet
             Dim wsh As Excel.Worksheet = Nothing
 
-            Dim z As TDouble = DirectCast(Computation.NumericCalculation(value.Items(1), context).obj, TDouble)
-            If z.isText Then
-                Dim str As String = z.Text.Trim(""""c)
+            Dim sheet As TDouble = DirectCast(Computation.NumericCalculation(value.Items(1), context).obj, TDouble)
+            If sheet.isText Then
+                Dim str As String = sheet.Text.Trim(""""c)
                 str = TermsConverter.DecodeText(str)
                 Dim i As Int32
                 ' A text sheet argument that parses as an integer within 1..Count is used as a
@@ -134,7 +134,7 @@ Public Class readCell
             Else
                 ' CInt rounds half to even, so 2.5 selects sheet 2 and 3.5 selects sheet 4. An
                 ' out-of-range index leaves wsh Nothing.
-                Dim i As Int32 = CInt(z.ToDouble)
+                Dim i As Int32 = CInt(sheet.ToDouble)
                 If i > 0 And i <= wb.Worksheets.Count Then
                     wsh = wb.Worksheets(i)
                 End If
